@@ -105,8 +105,10 @@ Public Class CLMManageObjectSnap
 
             'Load rendered png as an image
             Using vStream As Stream = File.OpenRead(m_draw_htmlfilename & ".png")
-                'Draw the snapshot
-                m_bitmap = Image.FromStream(vStream)
+                'Draw the snapshot, copied so that it does not need the stream once closed
+                Using vImage As Image = Image.FromStream(vStream)
+                    m_bitmap = New Bitmap(vImage)
+                End Using
 
                 vStream.Close()
             End Using

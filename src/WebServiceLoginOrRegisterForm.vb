@@ -20,14 +20,18 @@ Public Class WebServiceLoginOrRegisterForm
     End Sub
 
     Private Sub m_loginButton_Click(ByVal sender As Object, ByVal e As EventArgs) Handles m_loginButton.Click
-        If New WebServiceLoginForm(m_manager).ShowDialog(Me) = DialogResult.OK Then
-            DialogResult = DialogResult.OK
-        End If
+        Using login As New WebServiceLoginForm(m_manager)
+            If login.ShowDialog(Me) = DialogResult.OK Then
+                DialogResult = DialogResult.OK
+            End If
+        End Using
     End Sub
 
     Private Sub m_registerButton_Click(ByVal sender As Object, ByVal e As EventArgs) Handles m_registerButton.Click
-        If New WebServiceRegisterForm(m_manager, "", "").ShowDialog(Me) = DialogResult.OK Then
-            m_loginButton_Click(sender, e)
-        End If
+        Using register As New WebServiceRegisterForm(m_manager, "", "")
+            If register.ShowDialog(Me) = DialogResult.OK Then
+                m_loginButton_Click(sender, e)
+            End If
+        End Using
     End Sub
 End Class

@@ -118,11 +118,13 @@ Public Class WebServicesManager
             End If
         End If
         registryKey.SetValue(m_accessTokenRegistryKey, m_crypto.Encrypt(accessToken, m_encryptionKey))
+        registryKey.Close()
     End Sub
 
     Public Sub SetWebserviceEmail(email As String)
-        Dim registryKey As RegistryKey = Registry.CurrentUser.OpenSubKey(GetRegisteryPath(), True)
+        Dim registryKey As RegistryKey = Registry.CurrentUser.CreateSubKey(GetRegisteryPath())
         registryKey.SetValue(m_webserviceEmailRegistryKey, m_crypto.Encrypt(email, m_encryptionKey))
+        registryKey.Close()
     End Sub
 
     Public Function TransferDemoAccount() As String
@@ -137,6 +139,7 @@ Public Class WebServicesManager
                     End If
                 Catch
                 End Try
+                If Not registryKey Is Nothing Then registryKey.Close()
                 If accessToken <> "" Then
                     RemoveAccessToken()
                     Dim licence As LMHypAppWRP11.CLMLicence = VBHelpers.GetLicence(m_kernel)
@@ -168,6 +171,7 @@ Public Class WebServicesManager
                     End If
                 Catch
                 End Try
+                If Not registryKey Is Nothing Then registryKey.Close()
                 If accessToken = "" Then
                     Dim accountLoginUrl As String = ""
                     Dim licence As LMHypAppWRP11.CLMLicence = VBHelpers.GetLicence(m_kernel)
@@ -188,9 +192,11 @@ Public Class WebServicesManager
                             If loginWindow.ShowDialog() = DialogResult.OK Then
                                 accessToken = loginWindow.GetAccessToken()
                             End If
+                            loginWindow.Dispose()
                         Else
                             Dim registerWindow As New WebServiceRegisterForm(Me, serialNumber, activationKey)
                             registerWindow.ShowDialog()
+                            registerWindow.Dispose()
 
                             Dim getLinkedEmailResponseJsonAfterLogin As Dictionary(Of String, String) = JsonConvert.DeserializeObject(Of Dictionary(Of String, String))(WebRequestHelper.GetRequest(accountLoginUrl))
                             Dim linkedEmail As String
@@ -207,11 +213,13 @@ Public Class WebServicesManager
                                 If loginWindow.ShowDialog() = DialogResult.OK Then
                                     accessToken = loginWindow.GetAccessToken()
                                 End If
+                                loginWindow.Dispose()
                             End If
                         End If
                     Else
                         Dim loginOrSignupForm As New WebServiceLoginOrRegisterForm(Me)
                         loginOrSignupForm.ShowDialog()
+                        loginOrSignupForm.Dispose()
                     End If
                 Else
                     hasError = True
@@ -237,6 +245,7 @@ Public Class WebServicesManager
                     End If
                 Catch
                 End Try
+                If Not registryKey Is Nothing Then registryKey.Close()
             End If
         Catch ex As Exception
             ErrorManager.ShowError(ex)
@@ -255,6 +264,7 @@ Public Class WebServicesManager
                     End If
                 Catch
                 End Try
+                If Not registryKey Is Nothing Then registryKey.Close()
             End If
         Catch ex As Exception
             ErrorManager.ShowError(ex)

@@ -75,8 +75,10 @@ Public Class WebServicesTests
 
     <Fact>
     Public Sub TheAccountIsStoredEncryptedPerEdition()
-        m_manager.SetAccessToken("tok")
+        ' The e-mail alone is stored on a first run, when the key is not there yet
+        Registry.CurrentUser.DeleteSubKeyTree("Software\DALSATIX\Web Creator Pro 8\Configuration", False)
         m_manager.SetWebserviceEmail("me@example.com")
+        m_manager.SetAccessToken("tok")
         Assert.Equal("tok", m_manager.getAccessToken())
         Assert.Equal("me@example.com", m_manager.getEmail())
         Assert.True(m_manager.IsConnected())
