@@ -25,7 +25,6 @@ Public Class WebServicesManager
     <CLSCompliantAttribute(False)>
     Public Sub New(ByRef kernel As CLMKernel)
         m_kernel = kernel
-        m_crypto = New Crypto(Crypto.Providers.DES)
     End Sub
 
     Public Function GetApplicationLanguage() As String
@@ -146,7 +145,7 @@ Public Class WebServicesManager
                     If licence.IsValid(0) Then
                         Dim serialNumber As String = licence.GetSerialNumber()
                         Dim activationKey As String = licence.GetActivationKey()
-                        Dim transferAccessTokenResponseJson As Dictionary(Of String, String) = JsonConvert.DeserializeObject(Of Dictionary(Of String, String))(WebRequestHelper.GetRequest("https://webservices.webcreator.example/api/account/transfer/" + serialNumber + "/" + activationKey + "/" + accessToken))
+                        Dim transferAccessTokenResponseJson As Dictionary(Of String, String) = JsonConvert.DeserializeObject(Of Dictionary(Of String, String))(WebRequestHelper.GetRequest(m_transferDemoAccountUrl + "/" + serialNumber + "/" + activationKey + "/" + accessToken))
                         If Not transferAccessTokenResponseJson Is Nothing AndAlso transferAccessTokenResponseJson.ContainsKey("accessToken") Then
                             accessToken = transferAccessTokenResponseJson.Item("accessToken")
                         End If
@@ -178,7 +177,7 @@ Public Class WebServicesManager
                     If licence.IsValid(0) Then
                         Dim serialNumber As String = licence.GetSerialNumber()
                         Dim activationKey As String = licence.GetActivationKey()
-                        accountLoginUrl = "https://webservices.webcreator.example/api/account/reg/" + serialNumber + "/" + activationKey
+                        accountLoginUrl = m_registeredAccessTokenUrl + "/" + serialNumber + "/" + activationKey
 
                         Dim getLinkedEmailResponseJson As Dictionary(Of String, String) = JsonConvert.DeserializeObject(Of Dictionary(Of String, String))(WebRequestHelper.GetRequest(accountLoginUrl))
 
