@@ -122,10 +122,10 @@ Public Class CLMManageObjectSnap
             ' Drawing is switched off while the kernel reflects the change, so any Draw or
             ' ReGenerate it triggers returns at once instead of starting a new snapshot. The
             ' previous value is restored afterwards.
-            Dim doDrawCP As Object = m_doDraw
+            Dim doDrawCP As Boolean = m_doDraw
             m_doDraw = False
 
-            'Rerender objecswt
+            'Rerender object
             m_kernel.ReflectPropertyChange(ObjectName)
             m_kernel.ReflectSizeChange(ObjectName)
             m_doDraw = doDrawCP
